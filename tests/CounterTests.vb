@@ -17,7 +17,7 @@ Public Class CounterTests
     Const server As String = "http://127.0.0.1:8765/"
 
     ''' <summary>
-    ''' Paths asked of the picture server, in order.
+    ''' Addresses asked of the picture server, in order.
     ''' </summary>
     Shared ReadOnly requests As New List(Of String)
     Shared ReadOnly listener As HttpListener = StartPictureServer()
@@ -35,7 +35,7 @@ Public Class CounterTests
                 Do
                     Dim context As HttpListenerContext = started.GetContext()
                     SyncLock requests
-                        requests.Add(context.Request.Url.AbsolutePath)
+                        requests.Add(context.Request.Url.AbsoluteUri)
                     End SyncLock
                     context.Response.ContentType = "image/png"
                     context.Response.OutputStream.Write(picture.ToArray(), 0, CInt(picture.Length))
@@ -110,8 +110,8 @@ Public Class CounterTests
 
     <Fact>
     Public Sub RandomPictureIsDownloadedOnceAndCached()
-        Dim pictures() As String = {"/a.png", "/b.png", "/c.png"}
-        Using form As counter = Open(Settings(server & "a.png", server & "b.png", server & "c.png"))
+        Dim pictures() As String = {server & "a.png", server & "b.png", server & "c.png"}
+        Using form As counter = Open(Settings(pictures))
             For count As Integer = 1 To 10
                 Run(form, "LoadNextPicture")
                 Thread.Sleep(5)
@@ -120,7 +120,7 @@ Public Class CounterTests
                 Assert.NotEmpty(requests)
                 Assert.Equal(requests.Distinct(), requests)
                 Assert.All(requests, Sub(asked) Assert.Contains(asked, pictures))
-                Assert.Contains(Member(form, "currentPicture"), requests.Select(Function(asked) Web.HttpRuntime.Cache.Get(server & asked.Substring(1))))
+                Assert.Contains(Member(form, "currentPicture"), requests.Select(Function(asked) Web.HttpRuntime.Cache.Get(asked)))
             End SyncLock
         End Using
     End Sub
