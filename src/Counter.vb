@@ -89,7 +89,11 @@ Public Class counter : Inherits Form
         drawForeColor = Me.ForeColor
 
         ' Draw string to screen.
-        g.DrawString(Me.currentTime, drawFont, New SolidBrush(drawForeColor), layoutRectangle, drawFormat)
+        Using drawBrush As New SolidBrush(drawForeColor)
+            g.DrawString(Me.currentTime, drawFont, drawBrush, layoutRectangle, drawFormat)
+        End Using
+        drawFont.Dispose()
+        drawFormat.Dispose()
 
         ' Loading lazily covers the first paint and an earlier failed download.
         If (Me.currentPicture Is Nothing) Then LoadNextPicture()
@@ -121,13 +125,15 @@ Public Class counter : Inherits Form
 
     Protected Overrides Sub OnResize(ByVal e As System.EventArgs)
         CalculateLayoutRectangle()
+        MyBase.OnResize(e)
     End Sub
 
     Private Sub LoadSettings()
         Dim xs As XmlSerializer = New XmlSerializer(GetType(howLongInfo))
         ' For a program named HowLong.exe this reads HowLong.xml from the same folder.
-        Dim sr As New IO.StreamReader(String.Format("{0}{1}", System.IO.Path.Combine(Application.StartupPath, IO.Path.GetFileNameWithoutExtension(System.Windows.Forms.Application.ExecutablePath)), ".xml"))
-        howLong = CType(xs.Deserialize(sr), howLongInfo)
+        Using sr As New IO.StreamReader(String.Format("{0}{1}", System.IO.Path.Combine(Application.StartupPath, IO.Path.GetFileNameWithoutExtension(System.Windows.Forms.Application.ExecutablePath)), ".xml"))
+            howLong = CType(xs.Deserialize(sr), howLongInfo)
+        End Using
     End Sub
 
     Private Sub LoadNextPicture()
@@ -148,20 +154,25 @@ Public Class counter : Inherits Form
 
             If (cachedImage Is Nothing) Then
                 Dim request As HttpWebRequest = DirectCast(Net.WebRequest.Create(id), HttpWebRequest)
-                Dim response As HttpWebResponse = DirectCast(request.GetResponse, HttpWebResponse)
+                Try
+                    Using response As HttpWebResponse = DirectCast(request.GetResponse, HttpWebResponse)
 
-                If (response.StatusCode = HttpStatusCode.OK) Then
-                    Dim responseStream As Stream = response.GetResponseStream()
-                    bmp = New Bitmap(responseStream)
+                        If (response.StatusCode = HttpStatusCode.OK) Then
+                            Dim responseStream As Stream = response.GetResponseStream()
+                            bmp = New Bitmap(responseStream)
 
-                    ' add the image into the cache with the specific duration
-                    Web.HttpRuntime.Cache.Add(id, bmp, Nothing, Now.AddHours(1), System.Web.Caching.Cache.NoSlidingExpiration, CacheItemPriority.Normal, Nothing)
-                End If
+                            ' add the image into the cache with the specific duration
+                            Web.HttpRuntime.Cache.Add(id, bmp, Nothing, Now.AddHours(1), System.Web.Caching.Cache.NoSlidingExpiration, CacheItemPriority.Normal, Nothing)
+                        End If
+                    End Using
+                Catch ex As WebException
+                    If (Not ex.Response Is Nothing) Then ex.Response.Close()
+                End Try
             Else
                 bmp = CType(cachedImage, Bitmap)
             End If
-            ' If the response was not OK, bmp is still Nothing, so nothing is drawn and the next
-            ' paint retries.
+            ' If the request failed or the response was not OK, bmp is still Nothing, so nothing is
+            ' drawn and the next paint retries.
             Me.currentPicture = bmp
 
         Else

@@ -37,6 +37,7 @@ Public Class CounterTests
                     SyncLock requests
                         requests.Add(context.Request.Url.AbsoluteUri)
                     End SyncLock
+                    If context.Request.Url.AbsolutePath = "/missing.png" Then context.Response.StatusCode = 404
                     context.Response.ContentType = "image/png"
                     context.Response.OutputStream.Write(picture.ToArray(), 0, CInt(picture.Length))
                     context.Response.Close()
@@ -63,9 +64,6 @@ Public Class CounterTests
     End Function
 
     Private Shared Function Open(settingsText As String) As counter
-        ' LoadSettings leaves its reader open, and Mono refuses to write a file that is still open.
-        GC.Collect()
-        GC.WaitForPendingFinalizers()
         File.WriteAllText(SettingsFile, settingsText)
         SyncLock requests
             requests.Clear()
@@ -122,6 +120,15 @@ Public Class CounterTests
                 Assert.All(requests, Sub(asked) Assert.Contains(asked, pictures))
                 Assert.Contains(Member(form, "currentPicture"), requests.Select(Function(asked) Web.HttpRuntime.Cache.Get(asked)))
             End SyncLock
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingPictureIsAskedForAgainOnTheNextLoad()
+        Using form As counter = Open(Settings(server & "missing.png"))
+            Run(form, "LoadNextPicture")
+            Assert.Null(Member(form, "currentPicture"))
+            Assert.Equal({server & "missing.png", server & "missing.png"}, requests)
         End Using
     End Sub
 
