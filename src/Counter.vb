@@ -82,14 +82,11 @@ Public Class counter : Inherits Form
         Dim drawFont As New Font("Arial", 24, FontStyle.Bold, GraphicsUnit.Point)
 
         ' Set string format.
-        Dim drawForeColor As Color
         Dim drawFormat As New StringFormat(StringFormatFlags.FitBlackBox)
         drawFormat.Alignment = StringAlignment.Near
 
-        drawForeColor = Me.ForeColor
-
         ' Draw string to screen.
-        Using drawBrush As New SolidBrush(drawForeColor)
+        Using drawBrush As New SolidBrush(Me.ForeColor)
             g.DrawString(Me.currentTime, drawFont, drawBrush, layoutRectangle, drawFormat)
         End Using
         drawFont.Dispose()
