@@ -139,11 +139,10 @@ Public Class counter : Inherits Form
         Dim bmp As Bitmap
 
         If ((Not Me.howLong Is Nothing) AndAlso (Me.howLong.Pictures.Count > 0)) Then
-            Dim maxCount As Integer = (Me.howLong.Pictures.Count - 1)
             ' The upper bound is exclusive, so with three pictures Next(0, 3) returns 0, 1 or 2.
-            Dim currentCount As Integer = New Random().Next(0, maxCount + 1)
+            Dim pictureIndex As Integer = New Random().Next(0, Me.howLong.Pictures.Count)
 
-            id = Me.howLong.Pictures(currentCount)
+            id = Me.howLong.Pictures(pictureIndex)
 
             ' Pictures are cached by address with a fixed one-hour expiry, avoiding repeat
             ' downloads.
