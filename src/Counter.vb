@@ -110,7 +110,7 @@ Public Class counter : Inherits Form
         ' Ordinary ticks repaint only the text area; the swap tick repaints the whole form for the
         ' new picture.
         If (Me.timerCount < Me.switchPictureTimerCount) Then
-            Me.timerCount = (Me.timerCount + 1)
+            Me.timerCount += 1
             Me.Invalidate(New Rectangle(CInt(layoutRectangle.X), CInt(layoutRectangle.Y), CInt(layoutRectangle.Width), CInt(layoutRectangle.Height)))
 
         Else
