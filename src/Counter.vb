@@ -155,7 +155,11 @@ Public Class counter : Inherits Form
 
                         If (response.StatusCode = HttpStatusCode.OK) Then
                             Dim responseStream As Stream = response.GetResponseStream()
-                            bmp = New Bitmap(responseStream)
+                            ' A Bitmap needs its stream for as long as it lives, and the response
+                            ' closes here, so the picture is read into memory that stays with it.
+                            Dim pictureData As New MemoryStream()
+                            responseStream.CopyTo(pictureData)
+                            bmp = New Bitmap(pictureData)
 
                             ' add the image into the cache with the specific duration
                             Web.HttpRuntime.Cache.Add(id, bmp, Nothing, Now.AddHours(1), System.Web.Caching.Cache.NoSlidingExpiration, CacheItemPriority.Normal, Nothing)
